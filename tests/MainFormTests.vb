@@ -6,4 +6,14 @@ Public Class MainFormTests
         Assert.Equal(System.IO.Ports.SerialPort.GetPortNames(), form.portBox.Items.Cast(Of String)())
         Assert.Equal("38400", form.baudBox.Text)
     End Sub
+
+    <Fact>
+    Public Sub ConnectShowsAdapterAndDisablesConnect()
+        Dim form = ConnectedWindow.Connect()
+        Assert.Contains("ELM327 v1.5", form.headerBox.Text)
+        Assert.Contains("ISO 15765-4", form.headerBox.Text)
+        Assert.Contains("OBDII to RS232 Interpreter", form.headerBox.Text)
+        Assert.True(form.readFlag)
+        Assert.False(form.connectButton.Enabled)
+    End Sub
 End Class
