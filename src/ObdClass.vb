@@ -145,6 +145,8 @@ Public Class ObdClass
                 port.DiscardInBuffer()
                 port.DiscardOutBuffer()
             MainForm.readFlag = True
+            myThread.IsBackground = True
+            myThread.Start()
         End If
 
         Return connected

@@ -16,4 +16,17 @@ Public Class MainFormTests
         Assert.True(form.readFlag)
         Assert.False(form.connectButton.Enabled)
     End Sub
+
+    <Fact>
+    Public Sub LiveDataShowsBitmapsThenCoolant()
+        Dim form = ConnectedWindow.Connect()
+        ConnectedWindow.Adapter.Coolant = 57
+        Dim deadline = DateTime.Now.AddSeconds(10)
+        While Not form.responseBox.Text.Contains("41 05 61") AndAlso DateTime.Now < deadline
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+        Assert.Contains("41 00 08 00 00 01", form.responseBox.Text)
+        Assert.Contains("41 05 61", form.responseBox.Text)
+    End Sub
 End Class
