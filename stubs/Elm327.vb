@@ -3,8 +3,8 @@
 Public Class Elm327
     Public Ignition As Boolean = True
     Public Coolant As Integer = 90
-    Public ReadOnly Supported As New HashSet(Of Integer) From {&H5, &H20, &H40, &H60}
-    Public ReadOnly Refused As New HashSet(Of String)
+    Private ReadOnly Supported As New HashSet(Of Integer) From {&H5, &H20, &H40, &H60}
+    Private ReadOnly Refused As New HashSet(Of String)
     Private echo As Boolean = True
     Private linefeeds As Boolean = True
     Private ReadOnly master As Integer
@@ -70,7 +70,7 @@ Public Class Elm327
     End Function
 
     ''' <summary>The whole reply to one command: echo, answer, a blank line and the prompt.</summary>
-    Public Function Answer(ByVal command As String) As String
+    Private Function Answer(ByVal command As String) As String
         Dim eol = If(linefeeds, vbCrLf, vbCr)
         Dim reply = If(echo, command & eol, "") & Respond(Normalize(command))
         Return reply & eol & eol & ">"
