@@ -20,7 +20,7 @@ Public Class ObdClass
     ''' Runs on the polling thread, so event handlers run there too and must marshal to the UI
     ''' themselves. Asks once for the four supported-PID bitmaps (0100, 0120, 0140, 0160), then
     ''' polls coolant temperature (0105) with no pause. A failed request raises the event with an
-    ''' empty string.
+    ''' empty string and ends the polling.
     ''' </summary>
     Public Sub threadLoop()       
         Dim resp As String
@@ -32,7 +32,7 @@ Public Class ObdClass
         RaiseEvent obdResponse(resp)
         resp = sendObdRequest("0160")
         RaiseEvent obdResponse(resp)
-        While (True)
+        While (resp <> "")
             resp = sendObdRequest("0105")
             RaiseEvent obdResponse(resp)
         End While
@@ -97,12 +97,14 @@ Public Class ObdClass
             If Not Reset() Then
             connected = False                
                 m_errorString = "Error on reset"           
+                port.Close()
                 Return False           
             End If
 
             If Not SetLineFeed(False) Then
             connected = False
                 m_errorString = "Error on linefeed"
+                port.Close()
                 Return False
             End If
 
@@ -111,24 +113,28 @@ Public Class ObdClass
             If Not SetEcho(False) Then
             connected = False
                 m_errorString = "Error on echo"
+                port.Close()
                 Return False
             End If
 
             If Not SetHeaders(False) Then
             connected = False
                 m_errorString = "Error on headers"
+            port.Close()
             Return False
         End If
 
             If Not SetPowerControlFunctionOption() Then
             connected = False
                 m_errorString = "Error on SetPowerControlFunctionOption"
+                port.Close()
                 Return False
             End If
 
             If Not FlowControlOff() Then
             connected = False
                 m_errorString = "Error on FlowControlOff"
+                port.Close()
                 Return False
             End If
 
