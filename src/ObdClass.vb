@@ -141,11 +141,8 @@ Public Class ObdClass
             If Not connected Then
                 port.Close()
             Else
-                Dim aNS As Object
-                aNS = sendObdRequest("AT DP")
-            MainForm.setHeader(aNS)
-            aNS = sendObdRequest("AT @1")
-            MainForm.setHeader(aNS)
+            MainForm.setHeader(sendObdRequest("AT DP"))
+            MainForm.setHeader(sendObdRequest("AT @1"))
                 ' Buffers are cleared before readFlag is set, so polling starts with no leftover
                 ' bytes from the header queries.
                 port.DiscardInBuffer()
