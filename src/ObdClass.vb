@@ -162,7 +162,7 @@ Public Class ObdClass
         Try
             writeTimeoutFlag = False
             port.WriteTimeout = 1000
-            port.Write("ATZ" & Chr(&HD))                        
+            port.Write("ATZ" & vbCr)                        
         Catch ex As TimeoutException
             writeTimeoutFlag = True
             MessageBox.Show(ex.Message)
@@ -210,7 +210,7 @@ Public Class ObdClass
         Try
             writeTimeoutFlag = False
             port.WriteTimeout = 1000
-            port.Write("AT CFC0" & Chr(13)) ' Add CR after char
+            port.Write("AT CFC0" & vbCr)
         Catch ex As TimeoutException
             writeTimeoutFlag = True
             MessageBox.Show(ex.Message)
@@ -250,7 +250,7 @@ Public Class ObdClass
         Try
             writeTimeoutFlag = False
             port.WriteTimeout = 1000
-            port.Write("ATIGN" & Chr(&HD))
+            port.Write("ATIGN" & vbCr)
         Catch ex As TimeoutException
             writeTimeoutFlag = True
             MessageBox.Show(ex.Message)
@@ -293,7 +293,7 @@ Public Class ObdClass
         Try
             writeTimeoutFlag = False
             port.WriteTimeout = 1000
-            port.Write("AT PP 0E OFF" & Chr(&HD))
+            port.Write("AT PP 0E OFF" & vbCr)
         Catch ex As TimeoutException
             writeTimeoutFlag = True
             MessageBox.Show(ex.Message)
@@ -336,7 +336,7 @@ Public Class ObdClass
             Try
                 writeTimeoutFlag = False
                 port.WriteTimeout = 1000
-                port.Write("ATL1" & Chr(&HD))
+                port.Write("ATL1" & vbCr)
             Catch ex As TimeoutException
                 writeTimeoutFlag = True
                 MessageBox.Show(ex.Message)
@@ -349,7 +349,7 @@ Public Class ObdClass
             Try
                 writeTimeoutFlag = False
                 port.WriteTimeout = 1000
-                port.Write("ATL0" & Chr(&HD))
+                port.Write("ATL0" & vbCr)
             Catch ex As TimeoutException
                 writeTimeoutFlag = True
                 MessageBox.Show(ex.Message)
@@ -392,7 +392,7 @@ Public Class ObdClass
             Try
                 writeTimeoutFlag = False
                 port.WriteTimeout = 1000
-                port.Write("ATH1" & Chr(&HD))
+                port.Write("ATH1" & vbCr)
             Catch ex As TimeoutException
                 writeTimeoutFlag = True
                 MessageBox.Show(ex.Message)
@@ -406,7 +406,7 @@ Public Class ObdClass
             Try
                 writeTimeoutFlag = False
                 port.WriteTimeout = 1000
-                port.Write("ATH0" & Chr(&HD))
+                port.Write("ATH0" & vbCr)
             Catch ex As TimeoutException
                 writeTimeoutFlag = True
                 MessageBox.Show(ex.Message)
@@ -449,7 +449,7 @@ Public Class ObdClass
             Try
                 writeTimeoutFlag = False
                 port.WriteTimeout = 1000
-                port.Write("ATE1" & Chr(&HD))
+                port.Write("ATE1" & vbCr)
             Catch ex As TimeoutException
                 writeTimeoutFlag = True
                 MessageBox.Show(ex.Message)
@@ -463,7 +463,7 @@ Public Class ObdClass
             Try
                 writeTimeoutFlag = False
                 port.WriteTimeout = 1000
-                port.Write("ATE0" & Chr(&HD))
+                port.Write("ATE0" & vbCr)
             Catch ex As TimeoutException
                 writeTimeoutFlag = True
                 MessageBox.Show(ex.Message)
@@ -509,7 +509,7 @@ Public Class ObdClass
         Try
             writeTimeoutFlag = False
             port.WriteTimeout = 1000
-            port.Write(req & Chr(&HD))
+            port.Write(req & vbCr)
         Catch ex As TimeoutException
             writeTimeoutFlag = True
             MessageBox.Show(ex.Message)
