@@ -180,9 +180,9 @@ Public Class ObdClass
             ' adapter throws after 5 s and the method returns False.
             While (stillReading = True)
                 count = port.Read(buffer, 0, 1024)
-                ' ASCIIEncoding.Default resolves to Encoding.Default, the system ANSI code page,
-                ' not strict ASCII; bytes below 0x80 decode the same either way.
-                retval = retval & System.Text.ASCIIEncoding.Default.GetString(buffer, 0, count)
+                ' Encoding.Default is the system ANSI code page, not strict ASCII; bytes below 0x80
+                ' decode the same either way.
+                retval = retval & Encoding.Default.GetString(buffer, 0, count)
                 If retval.Contains(">") Then
                     stillReading = False
                 End If
@@ -225,7 +225,7 @@ Public Class ObdClass
         Try
             While (stillReading = True)
                 count = port.Read(buffer, 0, 1024)
-                retval = retval & System.Text.ASCIIEncoding.Default.GetString(buffer, 0, count)
+                retval = retval & Encoding.Default.GetString(buffer, 0, count)
                 If retval.Contains(">") Then
                     stillReading = False
                 End If
@@ -265,7 +265,7 @@ Public Class ObdClass
         Try
             While (stillReading = True)
                 count = port.Read(buffer, 0, 1024)
-                retval = retval & System.Text.ASCIIEncoding.Default.GetString(buffer, 0, count)
+                retval = retval & Encoding.Default.GetString(buffer, 0, count)
                 If retval.Contains(">") Then
                     stillReading = False
                 End If
@@ -308,7 +308,7 @@ Public Class ObdClass
         Try
             While (stillReading = True)
                 count = port.Read(buffer, 0, 1024)
-                retval = retval & System.Text.ASCIIEncoding.Default.GetString(buffer, 0, count)
+                retval = retval & Encoding.Default.GetString(buffer, 0, count)
                 If retval.Contains(">") Then
                     stillReading = False
                 End If
@@ -365,7 +365,7 @@ Public Class ObdClass
         Try
             While (stillReading = True)
                 count = port.Read(buffer, 0, 1024)
-                retval = retval & System.Text.ASCIIEncoding.Default.GetString(buffer, 0, count)
+                retval = retval & Encoding.Default.GetString(buffer, 0, count)
                 If retval.Contains(">") Then
                     stillReading = False
                 End If
@@ -423,7 +423,7 @@ Public Class ObdClass
         Try
             While (stillReading = True)
                 count = port.Read(buffer, 0, 1024)
-                retval = retval & System.Text.ASCIIEncoding.Default.GetString(buffer, 0, count)
+                retval = retval & Encoding.Default.GetString(buffer, 0, count)
                 If retval.Contains(">") Then
                     stillReading = False
                 End If
@@ -480,7 +480,7 @@ Public Class ObdClass
         Try
             While (stillReading = True)
                 count = port.Read(buffer, 0, 1024)
-                retval = retval & System.Text.ASCIIEncoding.Default.GetString(buffer, 0, count)
+                retval = retval & Encoding.Default.GetString(buffer, 0, count)
                 If retval.Contains(">") Then
                     stillReading = False
                 End If
@@ -523,7 +523,7 @@ Public Class ObdClass
         Try
             While (stillReading = True)
                 count = port.Read(buffer, 0, 1024)
-                retval = retval & System.Text.ASCIIEncoding.Default.GetString(buffer, 0, count)
+                retval = retval & Encoding.Default.GetString(buffer, 0, count)
                 If retval.Contains(">") Then
                     stillReading = False
                 End If
